@@ -87,22 +87,23 @@ Friend NotInheritable Class ENGINE
         TimeExit = False
 
         Ply = 1
-        ' The en-passant square is saved only when set, and restored after each iteration only in
-        ' that case.
+        ' The en-passant square is saved here and put back after each iteration, since unmaking a
+        ' move does not restore it and the next iteration generates the root moves again.
         If BOARD.EP <> 0 Then EP = BOARD.EP
 
         Dim dep As Integer
         For dep = 1 To MaxDepth
 
             BestScore = SearchRoot(-Infinity, Infinity, dep)
-            If BOARD.EP <> 0 Then BOARD.EP = EP
+            BOARD.EP = EP
 
             TimeUsed = Timer - Tstart
 
-            If TimeExit = False Then
+            If TimeExit = False Or dep = 1 Then
 
                 ' Only a completed iteration updates BestMove, so a timed-out depth leaves the
-                ' previous depth's move.
+                ' previous depth's move. The first depth has no previous one, and its root loop
+                ' always scores a legal move before time can stop it.
                 BestMove = PV(1, 1)
                 'ENGINE Post
 
@@ -337,10 +338,11 @@ Friend NotInheritable Class ENGINE
             End If
         End If
 
+        ' The line from this ply starts empty, also when only captures are searched below.
+        PVlength(Ply) = Ply
+
         ' At the horizon only captures are searched.
         If Depth <= 0 Then Return QSearch(Alpha, Beta)
-
-        PVlength(Ply) = Ply
 
         ' Hash table
         Val = HTABLE.CheckHash(Alpha, Beta, Depth, HFlag, Bmove)

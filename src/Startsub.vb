@@ -79,6 +79,8 @@ Module STARTSUB
                     SendCommand("feature variants = normal")
                     SendCommand("feature setboard=1")
                     SendCommand("feature usermove=1")
+                    ' xboard would otherwise interrupt the engine with SIGINT, which ends it under Mono.
+                    SendCommand("feature sigint=0")
                     SendCommand("feature done=1")
                     SendCommand("feature analyze=1")
                     SendCommand("feature time=1")
@@ -218,6 +220,7 @@ Module STARTSUB
                     BOARD.GenerateMoves(ma, nm)
                     ENGINE.OrderMoves(ma, nm, Empty)
                     BOARD.ListMoves(ma, nm)
+                    GAME.WhiteToMove = Not GAME.WhiteToMove
                     SendCommand("end of moves")
 
                 Case s = "genc"
@@ -231,6 +234,7 @@ Module STARTSUB
                     BOARD.GenerateCaptures(ma, nm)
                     ENGINE.QOrderMoves(ma, nm)
                     BOARD.ListMoves(ma, nm)
+                    GAME.WhiteToMove = Not GAME.WhiteToMove
                     SendCommand("end of moves")
 
 

@@ -375,9 +375,8 @@ Public NotInheritable Class TABLE
             ' Marks the end of this square's four groups before the pause.
             ConsoleIO.SendCommand("End Squares!")
             ' Blocks until a line is read, so all 64 squares take 64 presses of Enter. When input
-            ' is redirected and at its end, ReadLine returns Nothing at once, and the loop runs on
-            ' without pausing.
-            Console.ReadLine()
+            ' is at its end, ReadCommand answers at once, and the loop runs on without pausing.
+            ConsoleIO.ReadCommand()
         Next i
     End Sub
 End Class
