@@ -5,7 +5,7 @@
 Friend NotInheritable Class EVAL
     ''' <summary>
     ''' The game phase, set by Init from the material on the board. The king hides in the opening
-    ''' and walks to the centre in the ending.
+    ''' and walks to the center in the ending.
     ''' </summary>
     Private Shared Phase As Stadia
     ' Below this much material other than pawns and kings, for both sides together, the game is in
@@ -37,13 +37,13 @@ Friend NotInheritable Class EVAL
     ' ## SCORE THE POSITION
     Friend Shared Function Position() As Integer
         ' Material plus a few positional terms, counted for White and then turned to the side to
-        ' move. Centre runs from 0 on a corner to 12 on the four middle squares.
-        Dim lSq As Integer, lPc As Byte, Score As Integer, Centre As Integer, Advance As Integer
+        ' move. Center runs from 0 on a corner to 12 on the four middle squares.
+        Dim lSq As Integer, lPc As Byte, Score As Integer, Center As Integer, Advance As Integer
         Dim White As Boolean, Value As Integer
         For lSq = 0 To 63
             lPc = BOARD.Squares(lSq)
             If lPc = BOARD.EmptySquare Then Continue For
-            Centre = 14 - Math.Abs(2 * BOARD.PieceFile(lSq) - 9) - Math.Abs(2 * BOARD.PieceRank(lSq) - 9)
+            Center = 14 - Math.Abs(2 * BOARD.PieceFile(lSq) - 9) - Math.Abs(2 * BOARD.PieceRank(lSq) - 9)
             ' White's codes, 129 to 134, lie above every black one. Advance counts the ranks a
             ' piece stands from its own back rank, 0 to 7.
             White = lPc >= BOARD.WKing
@@ -52,15 +52,15 @@ Friend NotInheritable Class EVAL
             Select Case lPc
                 Case BOARD.WPawn, BOARD.BPawn
                     ' A pawn gains as it nears promotion, and more in the ending.
-                    Value += Advance * If(Phase = Stadia.Ending, 10, 4) + Centre
+                    Value += Advance * If(Phase = Stadia.Ending, 10, 4) + Center
                 Case BOARD.WKnight, BOARD.BKnight, BOARD.WBishop, BOARD.BBishop
-                    Value += Centre * 3
+                    Value += Center * 3
                 Case BOARD.WQueen, BOARD.BQueen
-                    Value += Centre
+                    Value += Center
                 Case BOARD.WKing, BOARD.BKing
-                    ' The king belongs behind its pawns in the opening and in the centre in the
+                    ' The king belongs behind its pawns in the opening and in the center in the
                     ' ending.
-                    If Phase = Stadia.Ending Then Value += Centre * 4 Else Value -= Centre * 3 + Advance * 10
+                    If Phase = Stadia.Ending Then Value += Center * 4 Else Value -= Center * 3 + Advance * 10
             End Select
             If White Then Score += Value Else Score -= Value
         Next

@@ -122,7 +122,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub ColourNamesTheSideThatResigns()
+    Public Sub ColorNamesTheSideThatResigns()
         Using E As New EngineProcess()
             E.Send("black", "st 1", "setboard 1k6/ppp5/8/8/8/8/8/3QK2R b K - 0 1", "go")
             Assert.Equal("1-0 {Black Resigns}", E.ReadUntil("1-0", 5).Last())
