@@ -94,16 +94,17 @@ Friend NotInheritable Class ENGINE
         Dim dep As Integer
         For dep = 1 To MaxDepth
 
-            BestScore = SearchRoot(-Infinity, Infinity, dep)
+            Dim Score As Integer = SearchRoot(-Infinity, Infinity, dep)
             BOARD.EP = EP
 
             TimeUsed = Timer - Tstart
 
             If TimeExit = False Or dep = 1 Then
 
-                ' Only a completed iteration updates BestMove, so a timed-out depth leaves the
-                ' previous depth's move. The first depth has no previous one, and its root loop
-                ' always scores a legal move before time can stop it.
+                ' Only a completed iteration updates BestScore and BestMove, so a timed-out depth
+                ' leaves the previous depth's score and move. The first depth has no previous one, and
+                ' its root loop always scores a legal move before time can stop it.
+                BestScore = Score
                 BestMove = PV(1, 1)
                 'ENGINE Post
 

@@ -143,11 +143,12 @@ Public Class JobTests
     <Fact>
     Public Sub DrawIsOfferedOnlyWhenLosing()
         Using E As New EngineProcess()
-            E.ReadUntil("press `help`")
+            E.Send("st 1", "go")
+            E.ReadUntil("move ", 5)
             E.Send("draw")
             Assert.DoesNotContain("offer draw", E.Board())
-            E.Send("white", "st 1", "setboard 3qk2r/8/8/8/8/8/PPP5/1K6 w k - 0 1", "go")
-            E.ReadUntil("0-1", 5)
+            E.Send("setboard 4k3/4r3/8/8/8/8/8/4K3 w - - 0 1", "go")
+            E.ReadUntil("move ", 5)
             E.Send("draw")
             Assert.Equal("offer draw", E.NextLine(5))
         End Using
