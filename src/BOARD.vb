@@ -3310,13 +3310,14 @@ Friend NotInheritable Class BOARD
     ' ## MAKE MOVE
     Friend Shared Sub MakeMove(ByRef tMove As ChessMove)
         ' This does the same board update as PlayMove, branch for branch, except that it takes the
-        ' move ByRef and calls MOVE.toSAN for type 13. A change to any branch here has to be
-        ' copied into PlayMove, and UnmakeMove has to undo it, or make and unmake will drift
-        ' apart.
+        ' move ByRef, keeps the en-passant square in it for UnmakeMove and calls MOVE.toSAN for
+        ' type 13. A change to any branch here has to be copied into PlayMove, and UnmakeMove has
+        ' to undo it, or make and unmake will drift apart.
         Static lFrom As Byte, lTarget As Byte, lCapture As Byte, lType As Byte
         lFrom = tMove.From : lTarget = tMove.Target : lCapture = tMove.Capture : lType = tMove.Type
         ' Ep is cleared before the branch for the same reason as in PlayMove: only a double push
         ' may leave it set.
+        tMove.OldEp = Ep
         Ep = 0
         If lType = 1 Then
             If Squares(lFrom) = WKing Then
@@ -3436,6 +3437,8 @@ Friend NotInheritable Class BOARD
         ' are rebuilt step by step from the current state rather than from a saved copy.
         Static lFrom As Byte, lTarget As Byte, lCapture As Byte, lType As Byte
         lFrom = tMove.From : lTarget = tMove.Target : lCapture = tMove.Capture : lType = tMove.Type
+        ' The en-passant square goes back to the one MakeMove kept in the move.
+        Ep = tMove.OldEp
         ' Each branch undoes the matching PlayMove branch. A type with no branch here changes
         ' nothing on the board, but the side still flips.
         If lType = 1 Then
@@ -3466,12 +3469,9 @@ Friend NotInheritable Class BOARD
         ElseIf lType = 13 Then
             Squares(lFrom) = Squares(lTarget)
             Squares(lTarget) = EmptySquare
-            ' Undoing a double push sets Ep back to 0.
-            Ep = 0
         ElseIf lType = 14 Then
             Squares(lFrom) = Squares(lTarget)
             Squares(lTarget) = EmptySquare
-            Ep = 0
         ElseIf lType = 3 Then
             ' Every promotion puts back a plain pawn of the promoting side. The non-capturing
             ' types 3, 4 and 21 to 26 empty the target; the capturing types 9, 10 and 27 to 32
@@ -3590,9 +3590,10 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        ' A scan ends at the first white piece, which shields everything behind
-                        ' it. An empty square lets the scan go on.
-                        If (lPc And &HC0) = CWhite Then
+                        ' A scan ends at the first piece that cannot attack along it, of either
+                        ' colour, which shields everything behind it. An empty square lets the
+                        ' scan go on.
+                        If lPc <> BRook And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BRook Or lPc = BQueen Then
                             Return False
@@ -3603,7 +3604,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BRook And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BRook Or lPc = BQueen Then
                             Return False
@@ -3614,7 +3615,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(E1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BBishop Or lPc = BQueen Then
                             Return False
@@ -3625,7 +3626,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(E1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BBishop Or lPc = BQueen Then
                             Return False
@@ -3636,7 +3637,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BRook And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BRook Or lPc = BQueen Then
                             Return False
@@ -3661,7 +3662,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(F1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BRook And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BRook Or lPc = BQueen Then
                             Return False
@@ -3672,7 +3673,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(G1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BRook And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BRook Or lPc = BQueen Then
                             Return False
@@ -3683,7 +3684,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(F1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BBishop Or lPc = BQueen Then
                             Return False
@@ -3694,7 +3695,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(G1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BBishop Or lPc = BQueen Then
                             Return False
@@ -3718,8 +3719,8 @@ Friend NotInheritable Class BOARD
                 lPc = Squares(11) : If lPc = BPawn Then Return False 'D2 no Pawn
                 lPc = Squares(12) : If lPc = BPawn Then Return False 'E2 no Pawn
                 ' A black bishop or queen on H3 is a separate single-square test; the scans from
-                ' F1 and G1 do not reach it here.
-                lPc = Squares(23) : If lPc = BBishop Or lPc = BQueen Then Return False 'H3 no check
+                ' F1 and G1 do not reach it here. It reaches F1 only across an empty G2.
+                lPc = Squares(23) : If Squares(14) = EmptySquare And (lPc = BBishop Or lPc = BQueen) Then Return False 'H3 no check
             Case 6
                 'White Queen-Side Castle
                 'E1
@@ -3727,7 +3728,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BRook And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BRook Or lPc = BQueen Then
                             Return False
@@ -3738,7 +3739,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BRook And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BRook Or lPc = BQueen Then
                             Return False
@@ -3749,7 +3750,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(E1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BBishop Or lPc = BQueen Then
                             Return False
@@ -3760,7 +3761,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(E1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BBishop Or lPc = BQueen Then
                             Return False
@@ -3771,7 +3772,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BRook And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BRook Or lPc = BQueen Then
                             Return False
@@ -3791,7 +3792,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(C1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BRook And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BRook Or lPc = BQueen Then
                             Return False
@@ -3802,7 +3803,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(D1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BRook And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BRook Or lPc = BQueen Then
                             Return False
@@ -3813,7 +3814,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(C1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BBishop Or lPc = BQueen Then
                             Return False
@@ -3824,7 +3825,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(D1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BBishop Or lPc = BQueen Then
                             Return False
@@ -3835,7 +3836,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(C1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BBishop Or lPc = BQueen Then
                             Return False
@@ -3846,7 +3847,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(D1, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CWhite Then
+                        If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
                         ElseIf lPc = BBishop Or lPc = BQueen Then
                             Return False
@@ -3863,10 +3864,11 @@ Friend NotInheritable Class BOARD
                     lPc = Squares(lSq)
                     If lPc = BKnight Then Return False
                 Next
-                ' Square 9 is B2 and square 10 is C2, the two squares in front of the C1 and D1
-                ' squares the king uses here.
+                ' Square 9 is B2, 10 is C2 and 12 is E2: a pawn there attacks C1 or D1, the
+                ' squares the king uses here. D2 is tested above.
                 lPc = Squares(9) : If lPc = BPawn Then Return False 'B2 no Pawn
                 lPc = Squares(10) : If lPc = BPawn Then Return False 'C2 no Pawn
+                lPc = Squares(12) : If lPc = BPawn Then Return False 'E2 no Pawn
             Case 7
                 ' Black King Side Castle
                 'E8
@@ -3874,7 +3876,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WRook And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WRook Or lPc = WQueen Then
                             Return False
@@ -3885,7 +3887,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WRook And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WRook Or lPc = WQueen Then
                             Return False
@@ -3896,7 +3898,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(E8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WBishop Or lPc = WQueen Then
                             Return False
@@ -3907,7 +3909,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(E8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WBishop Or lPc = WQueen Then
                             Return False
@@ -3918,7 +3920,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WRook And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WRook Or lPc = WQueen Then
                             Return False
@@ -3940,7 +3942,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(F8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WRook And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WRook Or lPc = WQueen Then
                             Return False
@@ -3951,7 +3953,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(G8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WRook And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WRook Or lPc = WQueen Then
                             Return False
@@ -3962,7 +3964,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(F8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WBishop Or lPc = WQueen Then
                             Return False
@@ -3973,7 +3975,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(G8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WBishop Or lPc = WQueen Then
                             Return False
@@ -3996,7 +3998,7 @@ Friend NotInheritable Class BOARD
                 lPc = Squares(52) : If lPc = WPawn Then Return False 'E7 no Pawn
                 lPc = Squares(51) : If lPc = WPawn Then Return False 'D7 no Pawn
                 ' This mirrors the H3 test for White.
-                lPc = Squares(47) : If lPc = WBishop Or lPc = WQueen Then Return False 'H6 no check
+                lPc = Squares(47) : If Squares(54) = EmptySquare And (lPc = WBishop Or lPc = WQueen) Then Return False 'H6 no check
             Case 8
                 'Black Queen-Side Castle
                 'E8
@@ -4004,7 +4006,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WRook And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WRook Or lPc = WQueen Then
                             Return False
@@ -4015,7 +4017,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WRook And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WRook Or lPc = WQueen Then
                             Return False
@@ -4026,7 +4028,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(E8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WBishop Or lPc = WQueen Then
                             Return False
@@ -4037,7 +4039,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(E8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WBishop Or lPc = WQueen Then
                             Return False
@@ -4048,7 +4050,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(E8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WRook And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WRook Or lPc = WQueen Then
                             Return False
@@ -4068,7 +4070,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(C8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WRook And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WRook Or lPc = WQueen Then
                             Return False
@@ -4079,7 +4081,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Rook(D8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WRook And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WRook Or lPc = WQueen Then
                             Return False
@@ -4090,7 +4092,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(C8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WBishop Or lPc = WQueen Then
                             Return False
@@ -4101,7 +4103,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(D8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WBishop Or lPc = WQueen Then
                             Return False
@@ -4112,7 +4114,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(C8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WBishop Or lPc = WQueen Then
                             Return False
@@ -4123,7 +4125,7 @@ Friend NotInheritable Class BOARD
                     lSq = TABLE.Bishop(D8, i)
                     lPc = Squares(lSq)
                     If Not lPc = EmptySquare Then
-                        If (lPc And &HC0) = CBlack Then
+                        If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
                         ElseIf lPc = WBishop Or lPc = WQueen Then
                             Return False
@@ -4140,9 +4142,10 @@ Friend NotInheritable Class BOARD
                     lPc = Squares(lSq)
                     If lPc = WKnight Then Return False
                 Next
-                lPc = Squares(51) : If lPc = WPawn Then Return False 'D7 no Pawn
-                ' Square 50 is C7, next to D7 already tested above.
+                ' Square 49 is B7, 50 is C7 and 52 is E7, mirroring B2, C2 and E2 for White.
+                lPc = Squares(49) : If lPc = WPawn Then Return False 'B7 no Pawn
                 lPc = Squares(50) : If lPc = WPawn Then Return False 'C7 no Pawn
+                lPc = Squares(52) : If lPc = WPawn Then Return False 'E7 no Pawn
         End Select
         ' lOk is never changed, so reaching here means no scan and no single-square test found a
         ' listed enemy piece.

@@ -7,4 +7,5 @@ Friend Structure ChessMove
     Public Target As Byte
     Public Capture As Byte
     Public Type As Byte       'Type = if the move is a capture and if it is a normal, double pawn, promotion or castling move
+    Public OldEp As Byte      'the en-passant square before the move, kept by MakeMove for UnmakeMove
 End Structure

@@ -6,7 +6,7 @@ Friend NotInheritable Class ENGINE
     Friend Const MaxPv As Integer = 99
     Private Const Max_Ply As Integer = 70
 
-    Friend Shared Version As String = My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Major
+    Friend Shared Version As String = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor
 
     Friend Shared PV(MaxPv, MaxPv) As ChessMove
     Friend Shared PVlength(MaxPv)
@@ -70,7 +70,7 @@ Friend NotInheritable Class ENGINE
         Dim Mst As String
 
         STARTSUB.RootEPD.Clear()
-        Tstart = Timer
+        Tstart = UtcNow.Ticks / TimeSpan.TicksPerSecond
 
         MoveTime = AllocTime()
 
@@ -87,17 +87,17 @@ Friend NotInheritable Class ENGINE
         TimeExit = False
 
         Ply = 1
-        ' The en-passant square is saved here and put back after each iteration, since unmaking a
-        ' move does not restore it and the next iteration generates the root moves again.
+        ' The en-passant square is saved only when set, and restored after each iteration only in
+        ' that case.
         If BOARD.EP <> 0 Then EP = BOARD.EP
 
         Dim dep As Integer
         For dep = 1 To MaxDepth
 
             Dim Score As Integer = SearchRoot(-Infinity, Infinity, dep)
-            BOARD.EP = EP
+            If BOARD.EP <> 0 Then BOARD.EP = EP
 
-            TimeUsed = Timer - Tstart
+            TimeUsed = UtcNow.Ticks / TimeSpan.TicksPerSecond - Tstart
 
             If TimeExit = False Or dep = 1 Then
 
@@ -181,7 +181,8 @@ Friend NotInheritable Class ENGINE
     ''' <summary>
     ''' Sudden death above 60 s: 600 s gives 600/40 = 15 s, and 1200 s gives 1200/30 = 40 s.
     ''' Increment is added only if at least 1 s would remain. With MovesToGo 20 and 300 s: 300/20 -
-    ''' 1 = 14 s. One move to go spends all of Time.
+    ''' 1 = 14 s, but never less than half the share: 15 s for 20 moves gives 0.375 s. One move to
+    ''' go spends all of Time.
     ''' </summary>
     Private Shared Function AllocTime() As Double
         Dim Atime As Double
@@ -207,7 +208,7 @@ Friend NotInheritable Class ENGINE
         ElseIf MovesToGo = 1 Then
             Atime = Time
         Else
-            Atime = Time / MovesToGo - 1
+            Atime = Math.Max(Time / MovesToGo - 1, Time / MovesToGo / 2)
         End If
 
         Return Atime
@@ -331,7 +332,7 @@ Friend NotInheritable Class ENGINE
         If ((Nodes And 4096) = 0) Then
             ' Reads the clock only while bit 12 of Nodes is clear, so it checks during counts
             ' 0-4095, skips 4096-8191, and so on, rather than at every node.
-            If MoveTime - (Timer - Tstart) < 0 Then
+            If MoveTime - (UtcNow.Ticks / TimeSpan.TicksPerSecond - Tstart) < 0 Then
                 TimeExit = True
                 ' On timeout the Draw value returned here is meaningless; every caller tests
                 ' TimeExit before trusting a score.
@@ -902,7 +903,7 @@ Friend NotInheritable Class ENGINE
             Next
 
             ' Pawns
-            If BOARD.BkingLoc > 16 Then
+            If BOARD.BkingLoc > 15 Then
                 ' Mirror of the white pawn test, looking toward lower squares.
                 If BOARD.PieceFile(BOARD.BkingLoc) = 1 Then
                     If BOARD.Squares(BOARD.BkingLoc - CByte(7)) = 134 Then Return True

@@ -78,8 +78,14 @@ Public Class JobTests
     <Fact>
     Public Sub LevelAndTimeGiveAMove()
         Using E As New EngineProcess()
-            E.Send("level 40 0:30 0", "time 3000", "otime 3000", "go")
-            Assert.Matches(MovePattern, E.ReadUntil("move ", 5).Last())
+            ' 30 s for 40 moves leaves less than the one-second margin, yet the move is searched.
+            E.Send("post", "level 40 0:30 0", "time 3000", "otime 3000", "go")
+            Dim Out = E.ReadUntil("move ", 5)
+            Assert.Matches(MovePattern, Out.Last())
+            Assert.Contains(Out, Function(l) l.StartsWith("4 "))
+            ' With no time left the first depth is cut off, and Black still plays its own move.
+            E.Send("time 0", "go")
+            Assert.Matches("^move [a-h][78][a-h][5-8]$", E.ReadUntil("move ", 5).Last())
         End Using
     End Sub
 

@@ -27,9 +27,45 @@ Public Class RulesTests
     <InlineData("rnbqkbnr/pppppppp/8/8/8/8/PPPPPPPP/RNBQKBNR w KQkq - 0 1", 4, 197281)>
     <InlineData("8/2p5/3p4/KP5r/1R3p1k/8/4P1P1/8 w - - 0 1", 4, 43238)>
     <InlineData("r3k2r/Pppp1ppp/1b3nbN/nP6/BBP1P3/q4N2/Pp1P2PP/R2Q1RK1 w kq - 0 1", 3, 9467)>
+    <InlineData("r3k2r/p1ppqpb1/bn2pnp1/3PN3/1p2P3/2N2Q1p/PPPBBPPP/R3K2R w KQkq - 0 1", 3, 97862)>
+    <InlineData("rnbq1k1r/pp1Pbppp/2p5/8/2B5/8/PPP1NnPP/RNBQK2R w KQ - 1 8", 3, 62379)>
     Public Sub PerftCountsMatchThePublishedOnes(ByVal Fen As String, ByVal Depth As Integer, ByVal Expected As Long)
         EPD.SetPosition(Fen)
         Assert.Equal(Expected, Perft(Depth))
+    End Sub
+
+    <Theory>
+    <InlineData("r3k3/1P6/8/8/8/8/8/4K3 b q - 0 1", "e8c8")>
+    <InlineData("r3k3/4P3/8/8/8/8/8/4K3 b q - 0 1", "e8c8")>
+    <InlineData("4k3/8/8/8/8/8/4p3/R3K3 w Q - 0 1", "e1c1")>
+    Public Sub CastlingIsNotGeneratedThroughAPawnAttack(ByVal Fen As String, ByVal Castle As String)
+        EPD.SetPosition(Fen)
+        Dim Moves(BOARD.MaxMoves) As ChessMove, NumMoves As Integer
+        BOARD.GenerateMoves(Moves, NumMoves)
+        Assert.DoesNotContain(Castle, Moves.Take(NumMoves).Select(Function(m) MOVE.toSAN(m)))
+    End Sub
+
+    <Fact>
+    Public Sub KingMayNotStepIntoAPawnAttack()
+        ' The pawn on b2 attacks a3 and c3, which leaves the king six of its eight squares.
+        EPD.SetPosition("8/8/8/8/1k6/8/1P6/4K3 b - - 0 1")
+        Assert.Equal(6L, Perft(1))
+    End Sub
+
+    <Fact>
+    Public Sub UnmakeMoveRestoresTheEnPassantSquare()
+        ' Among White's moves are a quiet one, a double push and the en-passant capture itself.
+        EPD.SetPosition("4k3/8/8/3pP3/8/8/3P4/4K3 w - d6 0 1")
+        Dim EpSquare As Byte = BOARD.Ep
+        Dim Moves(BOARD.MaxMoves) As ChessMove, NumMoves As Integer
+        BOARD.GenerateMoves(Moves, NumMoves)
+        For I As Integer = 0 To NumMoves - 1
+            BOARD.MakeMove(Moves(I))
+            BOARD.UnmakeMove(Moves(I))
+            Assert.Equal(EpSquare, BOARD.Ep)
+        Next
+        BOARD.GenerateMoves(Moves, NumMoves)
+        Assert.Contains("e5d6", Moves.Take(NumMoves).Select(Function(m) MOVE.toSAN(m)))
     End Sub
 
     <Fact>
