@@ -696,8 +696,8 @@ Friend NotInheritable Class ENGINE
     End Function
 
     ''' <summary>
-    ''' Each ray in TABLE holds up to 7 squares ending with 99, in blocks 0-6, 7-13, 14-20 and
-    ''' 21-27. A slider scan stops at the first occupied square.
+    ''' Each ray in TABLE holds up to 7 squares ending with EndTable, in blocks 0-6, 7-13, 14-20
+    ''' and 21-27. A slider scan stops at the first occupied square.
     ''' </summary>
     Public Shared Function IsAttacked(ByVal Colors As Integer) As Boolean
         Dim I As Integer
@@ -709,102 +709,102 @@ Friend NotInheritable Class ENGINE
             'Knight
             For I = 0 To 7
                 Targ = TABLE.Knight(BOARD.WkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 69 Then Return True
+                If Pie = BOARD.BKnight Then Return True
             Next
             'Rook
             For I = 0 To 6
                 Targ = TABLE.Rook(BOARD.WkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 67 Or Pie = 66 Then Return True Else Exit For
+                    If Pie = BOARD.BRook Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
             Next
             For I = 7 To 13
                 Targ = TABLE.Rook(BOARD.WkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 67 Or Pie = 66 Then Return True Else Exit For
+                    If Pie = BOARD.BRook Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
             Next
             For I = 14 To 20
                 Targ = TABLE.Rook(BOARD.WkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 67 Or Pie = 66 Then Return True Else Exit For
+                    If Pie = BOARD.BRook Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
             Next
             For I = 21 To 27
                 Targ = TABLE.Rook(BOARD.WkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 67 Or Pie = 66 Then Return True Else Exit For
+                    If Pie = BOARD.BRook Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
             Next
 
             'Bishop
             For I = 0 To 6
                 Targ = TABLE.Bishop(BOARD.WkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 68 Or Pie = 66 Then Return True Else Exit For
+                    If Pie = BOARD.BBishop Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
             Next
             For I = 7 To 13
                 Targ = TABLE.Bishop(BOARD.WkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 68 Or Pie = 66 Then Return True Else Exit For
+                    If Pie = BOARD.BBishop Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
             Next
             For I = 14 To 20
                 Targ = TABLE.Bishop(BOARD.WkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 68 Or Pie = 66 Then Return True Else Exit For
+                    If Pie = BOARD.BBishop Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
             Next
             For I = 21 To 27
                 Targ = TABLE.Bishop(BOARD.WkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 68 Or Pie = 66 Then Return True Else Exit For
+                    If Pie = BOARD.BBishop Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
             Next
             'King
             For I = 0 To 7
                 Targ = TABLE.King(BOARD.WkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 65 Then Return True
+                If Pie = BOARD.BKing Then Return True
             Next
             'Pawn
             If BOARD.WkingLoc < 48 Then
                 ' File guards skip the diagonal that would wrap to the opposite edge of the board.
                 If BOARD.PieceFile(BOARD.WkingLoc) = 1 Then
-                    If BOARD.Squares(BOARD.WkingLoc + CByte(9)) = 70 Then Return True
+                    If BOARD.Squares(BOARD.WkingLoc + 9) = BOARD.BPawn Then Return True
                 ElseIf BOARD.PieceFile(BOARD.WkingLoc) = 8 Then
-                    If BOARD.Squares(BOARD.WkingLoc + CByte(7)) = 70 Then Return True
+                    If BOARD.Squares(BOARD.WkingLoc + 7) = BOARD.BPawn Then Return True
                 Else
-                    If BOARD.Squares(BOARD.WkingLoc + CByte(9)) = 70 Then Return True
-                    If BOARD.Squares(BOARD.WkingLoc + CByte(7)) = 70 Then Return True
+                    If BOARD.Squares(BOARD.WkingLoc + 9) = BOARD.BPawn Then Return True
+                    If BOARD.Squares(BOARD.WkingLoc + 7) = BOARD.BPawn Then Return True
                 End If
             End If
 
@@ -814,104 +814,104 @@ Friend NotInheritable Class ENGINE
             ' Knights
             For I = 0 To 7
                 Targ = TABLE.Knight(BOARD.BkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 133 Then Return True
+                If Pie = BOARD.WKnight Then Return True
             Next
             ' Rooks + Queens
             For I = 0 To 6
                 Targ = TABLE.Rook(BOARD.BkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 131 Or Pie = 130 Then Return True Else Exit For
+                    If Pie = BOARD.WRook Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
             Next
             For I = 7 To 13
                 Targ = TABLE.Rook(BOARD.BkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 131 Or Pie = 130 Then Return True Else Exit For
+                    If Pie = BOARD.WRook Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
             Next
             For I = 14 To 20
                 Targ = TABLE.Rook(BOARD.BkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 131 Or Pie = 130 Then Return True Else Exit For
+                    If Pie = BOARD.WRook Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
             Next
             For I = 21 To 27
                 Targ = TABLE.Rook(BOARD.BkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 131 Or Pie = 130 Then Return True Else Exit For
+                    If Pie = BOARD.WRook Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
             Next
 
             ' Bishops + Queens
             For I = 0 To 6
                 Targ = TABLE.Bishop(BOARD.BkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 132 Or Pie = 130 Then Return True Else Exit For
+                    If Pie = BOARD.WBishop Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
             Next
             For I = 7 To 13
                 Targ = TABLE.Bishop(BOARD.BkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 132 Or Pie = 130 Then Return True Else Exit For
+                    If Pie = BOARD.WBishop Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
             Next
             For I = 14 To 20
                 Targ = TABLE.Bishop(BOARD.BkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 132 Or Pie = 130 Then Return True Else Exit For
+                    If Pie = BOARD.WBishop Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
             Next
             For I = 21 To 27
                 Targ = TABLE.Bishop(BOARD.BkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
                 If Pie = 0 Then
                 Else
-                    If Pie = 132 Or Pie = 130 Then Return True Else Exit For
+                    If Pie = BOARD.WBishop Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
             Next
 
             ' Kings
             For I = 0 To 7
                 Targ = TABLE.King(BOARD.BkingLoc, I)
-                If Targ = 99 Then Exit For
+                If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 129 Then Return True
+                If Pie = BOARD.WKing Then Return True
             Next
 
             ' Pawns
             If BOARD.BkingLoc > 15 Then
                 ' Mirror of the white pawn test, looking toward lower squares.
                 If BOARD.PieceFile(BOARD.BkingLoc) = 1 Then
-                    If BOARD.Squares(BOARD.BkingLoc - CByte(7)) = 134 Then Return True
+                    If BOARD.Squares(BOARD.BkingLoc - 7) = BOARD.WPawn Then Return True
                 ElseIf BOARD.PieceFile(BOARD.BkingLoc) = 8 Then
-                    If BOARD.Squares(BOARD.BkingLoc - CByte(9)) = 134 Then Return True
+                    If BOARD.Squares(BOARD.BkingLoc - 9) = BOARD.WPawn Then Return True
                 Else
-                    If BOARD.Squares(BOARD.BkingLoc - CByte(9)) = 134 Then Return True
-                    If BOARD.Squares(BOARD.BkingLoc - CByte(7)) = 134 Then Return True
+                    If BOARD.Squares(BOARD.BkingLoc - 9) = BOARD.WPawn Then Return True
+                    If BOARD.Squares(BOARD.BkingLoc - 7) = BOARD.WPawn Then Return True
                 End If
             End If
 
@@ -945,11 +945,11 @@ Friend NotInheritable Class ENGINE
     ''' extension.
     ''' </summary>
     Friend Shared Function prank7(ByRef tmove As ChessMove) As Boolean
-        If BOARD.Squares(tmove.Target) = 134 Then
+        If BOARD.Squares(tmove.Target) = BOARD.WPawn Then
             If BOARD.PieceRank(tmove.Target) = 7 Then
                 Return True
             End If
-        ElseIf BOARD.Squares(tmove.Target) = 70 Then
+        ElseIf BOARD.Squares(tmove.Target) = BOARD.BPawn Then
             If BOARD.PieceRank(tmove.Target) = 2 Then
                 Return True
             End If
