@@ -684,14 +684,14 @@ Friend NotInheritable Class ENGINE
 #End Region
 
     ''' <summary>
-    ''' IsAttacked(0) tests the white king, IsAttacked(1) the black king.
+    ''' IsAttacked(Color.White) tests the white king, IsAttacked(Color.Black) the black king.
     ''' </summary>
     Friend Shared Function IsCheck() As Boolean
         If GAME.WhiteToMove Then
-            Return IsAttacked(0) 'black attack wking 0 = black
+            Return IsAttacked(Color.White) 'black attacks the white king
 
         Else
-            Return IsAttacked(1)
+            Return IsAttacked(Color.Black)
         End If
     End Function
 
@@ -699,12 +699,12 @@ Friend NotInheritable Class ENGINE
     ''' Each ray in TABLE holds up to 7 squares ending with EndTable, in blocks 0-6, 7-13, 14-20
     ''' and 21-27. A slider scan stops at the first occupied square.
     ''' </summary>
-    Public Shared Function IsAttacked(ByVal Colors As Integer) As Boolean
+    Public Shared Function IsAttacked(ByVal KingColor As Color) As Boolean
         Dim I As Integer
         Dim Targ As Byte, Pie As Byte
 
-        'if colors= 0 then attacked is white
-        If Colors = 0 Then
+        'the white king, attacked by black
+        If KingColor = Color.White Then
 
             'Knight
             For I = 0 To 7
@@ -929,11 +929,11 @@ Friend NotInheritable Class ENGINE
 
         If Not GAME.WhiteToMove Then
 
-            If IsAttacked(0) Then Return False
+            If IsAttacked(Color.White) Then Return False
 
         Else
 
-            If IsAttacked(1) Then Return False
+            If IsAttacked(Color.Black) Then Return False
 
         End If
 
