@@ -349,12 +349,13 @@ Friend NotInheritable Class ENGINE
         ' Hash table
         Val = HTABLE.CheckHash(Alpha, Beta, Depth, HFlag, Bmove)
 
-        ' Flag 0 means no usable entry. Flags 2 and 3 return the stored value. Flag 4 only forbids
-        ' the null move here. Flag 1 returns unless the value is a mate-range score.
+        ' NO_INFO means no usable entry. HASH_LOWER and HASH_UPPER return the stored value.
+        ' HASH_NULL only forbids the null move here. HASH_EXACT returns unless the value is a
+        ' mate-range score.
         Select Case HFlag
-            Case 0
+            Case HashFlag.NO_INFO
 
-            Case 1
+            Case HashFlag.HASH_EXACT
                 ' Scores at or beyond ±99930 are shifted by Ply and the node is searched anyway,
                 ' so only non-mate exact scores return from the table.
                 If Val >= 99930 Then
@@ -364,9 +365,9 @@ Friend NotInheritable Class ENGINE
                 Else
                     Return Val
                 End If
-            Case 2 : Return Val
-            Case 3 : Return Val
-            Case 4 : Do_Null = False
+            Case HashFlag.HASH_LOWER : Return Val
+            Case HashFlag.HASH_UPPER : Return Val
+            Case HashFlag.HASH_NULL : Do_Null = False
         End Select
 
         Dim Num_Moves As Integer
@@ -460,7 +461,7 @@ Friend NotInheritable Class ENGINE
                         ' The history bonus grows with remaining depth, so cutoffs near the root
                         ' weigh more.
                         HistoryH(tmove.From, tmove.Target) += Depth
-                        Call HTABLE.StoreHash(Depth, HTABLE.ZobristKey(), Score, 2, tmove)
+                        Call HTABLE.StoreHash(Depth, HTABLE.ZobristKey(), Score, HashFlag.HASH_LOWER, tmove)
 
                         Return Beta
 
@@ -497,11 +498,11 @@ Friend NotInheritable Class ENGINE
         'Transposition table
         If Alpha > Bestval Then
             ' Bestval holds the Alpha this node was entered with. An improved Alpha stores the PV
-            ' move with flag 1, otherwise flag 3 with an empty move. Beta cutoffs stored flag 2
-            ' earlier.
-            Call HTABLE.StoreHash(Depth, HTABLE.ZobristKey(), Alpha, 1, PV(Ply, Ply))
+            ' move as HASH_EXACT, otherwise HASH_UPPER with an empty move. Beta cutoffs stored
+            ' HASH_LOWER earlier.
+            Call HTABLE.StoreHash(Depth, HTABLE.ZobristKey(), Alpha, HashFlag.HASH_EXACT, PV(Ply, Ply))
         Else
-            Call HTABLE.StoreHash(Depth, HTABLE.ZobristKey(), Alpha, 3, MOVE.Empty)
+            Call HTABLE.StoreHash(Depth, HTABLE.ZobristKey(), Alpha, HashFlag.HASH_UPPER, MOVE.Empty)
         End If
 
         Return Alpha
