@@ -113,9 +113,8 @@ Friend NotInheritable Class ENGINE
                     Dim StrPv As String = Nothing
                     Dim pvl As Integer
 
-                    For pvl = 1 To CInt(ENGINE.PVlength(1) - 1)
-                        Mst = MOVE.toSAN(ENGINE.PV(1, pvl))
-                        StrPv = StrPv & " " & Mst
+                    For pvl = 1 To ENGINE.PVlength(1) - 1
+                        StrPv = StrPv & " " & MOVE.toSAN(ENGINE.PV(1, pvl))
                     Next
 
                     ' TimeUsed is rounded to whole seconds before scaling to centiseconds, e.g.
@@ -239,7 +238,6 @@ Friend NotInheritable Class ENGINE
 
         For I = 0 To RootMoves - 1
             cmove = Moves(I)
-            Dim Mst As String = MOVE.toSAN(cmove)
 
 
             BOARD.MakeMove(cmove)
@@ -290,7 +288,7 @@ Friend NotInheritable Class ENGINE
                     ' PV is triangular: row Ply holds the line from this ply onward, copied from
                     ' row Ply+1 below it.
                     PV(Ply, Ply) = cmove
-                    For Pvl = Ply + 1 To CInt(PVlength(Ply + 1) - 1)
+                    For Pvl = Ply + 1 To PVlength(Ply + 1) - 1
                         PV(Ply, Pvl) = PV(Ply + 1, Pvl)
                     Next
                     PVlength(Ply) = PVlength(Ply + 1)
@@ -373,7 +371,7 @@ Friend NotInheritable Class ENGINE
         Dim Num_Moves As Integer
         Dim Bestval As Integer = Alpha
         ' Kept so the null move can restore the en-passant square it cleared.
-        Dim OldEP As Integer = BOARD.EP
+        Dim OldEP As Byte = BOARD.EP
 
         ' Role of Extension
         If prank7(cmove) Then Depth += 1
@@ -393,7 +391,7 @@ Friend NotInheritable Class ENGINE
                 Val = -Search(-Beta, -Beta + 1, Depth - 1 - ENGINE.Null_Red, False, cmove)
 
                 GAME.WhiteToMove = Not GAME.WhiteToMove
-                BOARD.EP = CByte(OldEP)
+                BOARD.EP = OldEP
                 Ply -= 1
 
                 ' A null search returning a mate-range loss signals a threat, so the node is
@@ -472,7 +470,7 @@ Friend NotInheritable Class ENGINE
                     PV(Ply, Ply) = tmove
 
                     'Copy Sub Branchs Moves
-                    For pvl As Integer = Ply + 1 To CInt(PVlength(Ply + 1) - 1)
+                    For pvl As Integer = Ply + 1 To PVlength(Ply + 1) - 1
                         PV(Ply, pvl) = PV(Ply + 1, pvl)
                     Next
                     PVlength(Ply) = PVlength(Ply + 1)
