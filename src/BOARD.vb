@@ -21,8 +21,8 @@ Friend NotInheritable Class BOARD
     Private Const CBlack As Byte = 64
     Private Const CWhite As Byte = 128
     ''' <summary>
-    ''' CColor is 64 + 128 = 192, which is &amp;HC0, the mask the generators apply. EmptySquare has
-    ''' neither bit set, so its color is 0.
+    ''' CColor is 64 + 128 = 192, the mask the generators apply. EmptySquare has neither bit set,
+    ''' so its color is 0.
     ''' </summary>
     Friend Const CColor As Byte = CBlack + CWhite
     ''' <summary>
@@ -159,12 +159,11 @@ Friend NotInheritable Class BOARD
                         lMove.From = lSq
                         For lIdx = 0 To 7
                             lTo = TABLE.King(lSq, lIdx)
-                            ' A value of 99 ends a square's entries in TABLE.King, so the loop
-                            ' stops there instead of always reading eight targets. Masking with
-                            ' &HC0 (192) keeps only the two color bits. BRook is 67, and 67 And
-                            ' 192 gives 64, which is CBlack; an empty square gives 0, which equals
-                            ' EmptySquare.
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            ' EndTable ends a square's entries in TABLE.King, so the loop stops
+                            ' there instead of always reading eight targets. Masking with CColor
+                            ' keeps only the two color bits. BRook is 67, and 67 And 192 gives 64,
+                            ' which is CBlack; an empty square gives 0, which equals EmptySquare.
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -201,12 +200,12 @@ Friend NotInheritable Class BOARD
                         lMove.From = lSq
                         ' TABLE.Rook holds four rays of seven entries for each square, at indices
                         ' 0-6, 7-13, 14-20 and 21-27, one per direction. A ray shorter than seven
-                        ' squares is ended early by 99, so From A1 the westward ray ends at its
-                        ' first entry.
+                        ' squares is ended early by EndTable, so From A1 the westward ray ends at
+                        ' its first entry.
                         For lIdx = 0 To 6
                             'RounkNorth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -234,7 +233,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkEast
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -258,7 +257,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -282,7 +281,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkWest
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -308,7 +307,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RountNorthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -332,7 +331,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RountNorthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -356,7 +355,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RountSouthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -380,7 +379,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RountSouthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -409,7 +408,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -433,7 +432,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkEast
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -457,7 +456,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -481,7 +480,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkWest
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -510,7 +509,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -534,7 +533,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkNorthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -558,7 +557,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -582,7 +581,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkSouthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -608,11 +607,11 @@ Friend NotInheritable Class BOARD
                         'KNIGHT
                         lMove.From = lSq
                         ' Unlike the sliders, the knight loop does not stop at an occupied square.
-                        ' Each of up to eight targets stands on its own, and only 99 ends the list
-                        ' early.
+                        ' Each of up to eight targets stands on its own, and only EndTable ends the
+                        ' list early.
                         For lIdx = 0 To 7
                             lTo = TABLE.Knight(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -651,7 +650,7 @@ Friend NotInheritable Class BOARD
                             If RankPawn = 2 Then
                                 'MOVE NORTH
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -660,7 +659,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                     'MOVE 2X NORTH
                                     lTo = lSq + 16
-                                    lColor = Squares(lTo) And &HC0
+                                    lColor = Squares(lTo) And CColor
                                     ' The double push is nested inside the single-push test, so it
                                     ' is offered only when the square in between is empty too.
                                     If lColor = EmptySquare Then
@@ -678,7 +677,7 @@ Friend NotInheritable Class BOARD
                                 ' The diagonal is a move only when an enemy piece stands there. An
                                 ' empty square or an own piece gives nothing, which is why the
                                 ' test compares with CBlack, not with "not empty".
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -691,7 +690,7 @@ Friend NotInheritable Class BOARD
                                 ' only as the four promotion types below and never as a plain type
                                 ' 1.
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     ' A push to rank 8 is stored as four moves with the same
                                     ' squares, one per promoted piece, in the codes PlayMove
@@ -724,7 +723,7 @@ Friend NotInheritable Class BOARD
                                 ' On file 1 only +9 is tried. From A7 (48), +7 would be 55, which
                                 ' is H7.
                                 lTo = lSq + 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     ' Capturing promotions use 9 for queen, 27 for rook, 29 for
                                     ' bishop and 31 for knight. They keep the captured piece in
@@ -754,7 +753,7 @@ Friend NotInheritable Class BOARD
                                 ' Ranks 3 to 6 give a single step and the one safe diagonal, with
                                 ' the en passant test on that diagonal.
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -765,7 +764,7 @@ Friend NotInheritable Class BOARD
                                 ' The en passant test is chained with ElseIf, so it runs only when
                                 ' the diagonal holds no black piece.
                                 lTo = lSq + 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -793,7 +792,7 @@ Friend NotInheritable Class BOARD
                             If RankPawn = 2 Then
                                 'MOVE NORTH
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -802,7 +801,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                     'MOVE 2X NORTH
                                     lTo = lSq + 16
-                                    lColor = Squares(lTo) And &HC0
+                                    lColor = Squares(lTo) And CColor
                                     If lColor = EmptySquare Then
                                         lMove.Type = 13
                                         lMove.Capture = EmptySquare
@@ -815,7 +814,7 @@ Friend NotInheritable Class BOARD
                                 lTo = lSq + 7
                                 ' An own piece or an empty square on the diagonal produces nothing
                                 ' here.
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -825,7 +824,7 @@ Friend NotInheritable Class BOARD
                                 End If
                             ElseIf RankPawn = 7 Then
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 3
                                     lMove.Capture = EmptySquare
@@ -849,7 +848,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 9
                                     lMove.Capture = Squares(lTo)
@@ -874,7 +873,7 @@ Friend NotInheritable Class BOARD
                                 End If
                             ElseIf RankPawn > 2 AndAlso RankPawn < 7 Then
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -883,7 +882,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -904,7 +903,7 @@ Friend NotInheritable Class BOARD
                             If RankPawn = 2 Then
                                 'MOVE NORTH 1
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -913,7 +912,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                     'MOVE NORTH 2X
                                     lTo = lSq + 16
-                                    lColor = Squares(lTo) And &HC0
+                                    lColor = Squares(lTo) And CColor
                                     If lColor = EmptySquare Then
                                         lMove.Type = 13
                                         lMove.Capture = EmptySquare
@@ -924,7 +923,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE NORTH WEST
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -937,7 +936,7 @@ Friend NotInheritable Class BOARD
                                 ' With both diagonals open, a pawn can add two captures. On rank 7
                                 ' each capture yields four promotion entries, so a single pawn can
                                 ' add up to twelve moves.
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -949,7 +948,7 @@ Friend NotInheritable Class BOARD
                             ElseIf RankPawn = 7 Then
                                 'MOVE NORTH
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     ' The single step from rank 7 lands on rank 8 and is stored
                                     ' only as the four promotion types.
@@ -976,7 +975,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE NORTH WEST
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 9
                                     lMove.Capture = Squares(lTo)
@@ -1001,7 +1000,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE NORTH EAST
                                 lTo = lSq + 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 9
                                     lMove.Capture = Squares(lTo)
@@ -1029,7 +1028,7 @@ Friend NotInheritable Class BOARD
                                 ' and then for en passant, so at most one entry comes from each
                                 ' side.
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -1038,7 +1037,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -1055,7 +1054,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq + 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -1088,7 +1087,7 @@ Friend NotInheritable Class BOARD
                         lMove.From = lSq
                         For lIdx = 0 To 7
                             lTo = TABLE.King(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1121,7 +1120,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1145,7 +1144,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkEast
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1169,7 +1168,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1193,7 +1192,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkWest
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1217,7 +1216,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RountNorthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1241,7 +1240,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RountNorthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1265,7 +1264,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RountSouthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1289,7 +1288,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RountSouthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1317,7 +1316,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1341,7 +1340,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkEast
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1365,7 +1364,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1389,7 +1388,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkWest
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1417,7 +1416,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1441,7 +1440,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkNorthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1465,7 +1464,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1489,7 +1488,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkSouthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1511,13 +1510,14 @@ Friend NotInheritable Class BOARD
                             End If
                         Next
 
-                    ' As for White, knight targets are independent, and only 99 ends the list.
+                    ' As for White, knight targets are independent, and only EndTable ends the
+                    ' list.
                     Case BKnight
                         'KNIGHT
                         lMove.From = lSq
                         For lIdx = 0 To 7
                             lTo = TABLE.Knight(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = EmptySquare Then
                                 'Regular Move
                                 lMove.Target = lTo
@@ -1552,7 +1552,7 @@ Friend NotInheritable Class BOARD
                             If RankPawn = 7 Then
                                 'MOVE SOUTH
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -1561,7 +1561,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                     'MOVE 2X SOUTH
                                     lTo = lSq - 16
-                                    lColor = Squares(lTo) And &HC0
+                                    lColor = Squares(lTo) And CColor
                                     If lColor = EmptySquare Then
                                         ' Type 14 makes PlayMove set Ep to the square just above
                                         ' the target.
@@ -1576,7 +1576,7 @@ Friend NotInheritable Class BOARD
                                 lTo = lSq - 7
                                 ' On file 1 only -7 is safe. -9 would wrap onto the H file one
                                 ' rank lower.
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -1589,7 +1589,7 @@ Friend NotInheritable Class BOARD
                                 ' From rank 2 the single step lands on rank 1, so it is stored
                                 ' only as promotion types.
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     ' Black promotions use 4 for queen, 22 for rook, 24 for bishop
                                     ' and 26 for knight, queen first.
@@ -1615,7 +1615,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     ' Black capturing promotions use 10 for queen, 28 for rook, 30
                                     ' for bishop and 32 for knight, each keeping the captured
@@ -1646,7 +1646,7 @@ Friend NotInheritable Class BOARD
                                 ' can reach the rank-3 square a white double push leaves. Ranks 3,
                                 ' 5 and 6 share the branch but can never match.
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -1655,7 +1655,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -1679,7 +1679,7 @@ Friend NotInheritable Class BOARD
                             If RankPawn = 7 Then
                                 'MOVE SOUTH
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -1688,7 +1688,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                     'MOVE 2X SOUTH
                                     lTo = lSq - 16
-                                    lColor = Squares(lTo) And &HC0
+                                    lColor = Squares(lTo) And CColor
                                     If lColor = EmptySquare Then
                                         lMove.Type = 14
                                         lMove.Capture = EmptySquare
@@ -1701,7 +1701,7 @@ Friend NotInheritable Class BOARD
                                 lTo = lSq - 9
                                 ' A white piece is required. An empty or black-occupied diagonal
                                 ' adds nothing.
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -1711,7 +1711,7 @@ Friend NotInheritable Class BOARD
                                 End If
                             ElseIf RankPawn = 2 Then
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
 
                                 If lColor = EmptySquare Then
                                     lMove.Type = 4
@@ -1736,7 +1736,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 10
                                     lMove.Capture = Squares(lTo)
@@ -1761,7 +1761,7 @@ Friend NotInheritable Class BOARD
                                 End If
                             ElseIf RankPawn > 2 AndAlso RankPawn < 7 Then
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -1770,7 +1770,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -1791,7 +1791,7 @@ Friend NotInheritable Class BOARD
                             If RankPawn = 7 Then
                                 'Move1S
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -1800,7 +1800,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                     'MOVE2S
                                     lTo = lSq - 16
-                                    lColor = Squares(lTo) And &HC0
+                                    lColor = Squares(lTo) And CColor
                                     If lColor = EmptySquare Then
                                         ' The two-step move is offered only after the one-step
                                         ' square proved empty.
@@ -1813,7 +1813,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE SOUTH WEST
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -1823,7 +1823,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE SOUTH EAST
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -1834,7 +1834,7 @@ Friend NotInheritable Class BOARD
                             ElseIf RankPawn = 2 Then
                                 'Move1S
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     ' Each promotion comes as four entries with the same squares,
                                     ' one per piece code.
@@ -1861,7 +1861,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE SOUTH WEST
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 10
                                     lMove.Capture = Squares(lTo)
@@ -1885,7 +1885,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 10
                                     lMove.Capture = Squares(lTo)
@@ -1912,7 +1912,7 @@ Friend NotInheritable Class BOARD
                                 ' For ranks 3 to 6, the -7 side is handled first and then the -9
                                 ' side, each with its own en passant fallback.
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 1
                                     lMove.Capture = EmptySquare
@@ -1921,7 +1921,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -1938,7 +1938,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -1978,7 +1978,7 @@ Friend NotInheritable Class BOARD
                         ' The king only records captures here, and castling is never added.
                         For lIdx = 0 To 7
                             lTo = TABLE.King(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -1993,7 +1993,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             ' Empty squares fail both tests, so the ray goes on past them without
                             ' adding a move. Only the first occupied square ends it: with a
                             ' capture if the piece is black, with nothing if it is white.
@@ -2012,7 +2012,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkEast
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2028,7 +2028,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2044,7 +2044,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkWest
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2060,7 +2060,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RountNorthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2076,7 +2076,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RountNorthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2092,7 +2092,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RountSouthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2108,7 +2108,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RountSouthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2130,7 +2130,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2146,7 +2146,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkEast
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2162,7 +2162,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2178,7 +2178,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkWest
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2198,7 +2198,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2214,7 +2214,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkNorthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2230,7 +2230,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2246,7 +2246,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkSouthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2266,7 +2266,7 @@ Friend NotInheritable Class BOARD
                         lMove.From = lSq
                         For lIdx = 0 To 7
                             lTo = TABLE.Knight(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CBlack Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2289,7 +2289,7 @@ Friend NotInheritable Class BOARD
                             If RankPawn = 2 Then
                                 'CAPTURE NORTH EAST
                                 lTo = lSq + 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2302,7 +2302,7 @@ Friend NotInheritable Class BOARD
                                 lTo = lSq + 8
                                 ' The quiet promotion is kept in this list even though it takes
                                 ' nothing, so the list covers every move that changes material.
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 3
                                     lMove.Capture = EmptySquare
@@ -2329,7 +2329,7 @@ Friend NotInheritable Class BOARD
                                 lTo = lSq + 9
                                 ' Capture plus promotion on file 1 uses only +9, giving four
                                 ' entries for one capture.
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 9
                                     lMove.Capture = Squares(lTo)
@@ -2355,7 +2355,7 @@ Friend NotInheritable Class BOARD
                             ElseIf RankPawn > 2 AndAlso RankPawn < 7 Then
                                 ' Ranks 3 to 6 give only the +9 capture here, and no en passant.
                                 lTo = lSq + 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2370,7 +2370,7 @@ Friend NotInheritable Class BOARD
                             If RankPawn = 2 Then
                                 'CAPTURE NORTH WEST
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2381,7 +2381,7 @@ Friend NotInheritable Class BOARD
                             ElseIf RankPawn = 7 Then
                                 'PROMOTE
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 3
                                     lMove.Capture = EmptySquare
@@ -2406,7 +2406,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE + PROMOTE
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 9
                                     lMove.Capture = Squares(lTo)
@@ -2431,7 +2431,7 @@ Friend NotInheritable Class BOARD
                                 End If
                             ElseIf RankPawn > 2 AndAlso RankPawn < 7 Then
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2445,7 +2445,7 @@ Friend NotInheritable Class BOARD
                             If RankPawn = 2 Then
                                 'CAPTURE NORTH WEST
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2455,7 +2455,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE NORTH EAST
                                 lTo = lSq + 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2466,7 +2466,7 @@ Friend NotInheritable Class BOARD
                             ElseIf RankPawn = 7 Then
                                 'MOVE NORTH
                                 lTo = lSq + 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 3
                                     lMove.Capture = EmptySquare
@@ -2491,7 +2491,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE NORTH WEST
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 9
                                     lMove.Capture = Squares(lTo)
@@ -2516,7 +2516,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE NORTH EAST
                                 lTo = lSq + 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 9
                                     lMove.Capture = Squares(lTo)
@@ -2542,7 +2542,7 @@ Friend NotInheritable Class BOARD
                             ElseIf RankPawn > 2 And RankPawn < 7 Then
 
                                 lTo = lSq + 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2551,7 +2551,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq + 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CBlack Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2573,7 +2573,7 @@ Friend NotInheritable Class BOARD
                         lMove.From = lSq
                         For lIdx = 0 To 7
                             lTo = TABLE.King(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2588,7 +2588,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2604,7 +2604,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkEast
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2620,7 +2620,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2636,7 +2636,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkWest
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2652,7 +2652,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RountNorthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2668,7 +2668,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RountNorthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2684,7 +2684,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RountSouthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2700,7 +2700,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RountSouthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2720,7 +2720,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2736,7 +2736,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkEast
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2752,7 +2752,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouth
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2768,7 +2768,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkWest
                             lTo = TABLE.Rook(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2787,7 +2787,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 0 To 6
                             'RounkNorthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2803,7 +2803,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 7 To 13
                             'RounkNorthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2819,7 +2819,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 14 To 20
                             'RounkSouthWest
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2835,7 +2835,7 @@ Friend NotInheritable Class BOARD
                         For lIdx = 21 To 27
                             'RounkSouthEast
                             lTo = TABLE.Bishop(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2853,7 +2853,7 @@ Friend NotInheritable Class BOARD
                         lMove.From = lSq
                         For lIdx = 0 To 7
                             lTo = TABLE.Knight(lSq, lIdx)
-                            If lTo = 99 Then Exit For Else lColor = Squares(lTo) And &HC0
+                            If lTo = TABLE.EndTable Then Exit For Else lColor = Squares(lTo) And CColor
                             If lColor = CWhite Then
                                 lMove.Target = lTo
                                 lMove.Type = 2
@@ -2875,7 +2875,7 @@ Friend NotInheritable Class BOARD
                             If RankPawn = 7 Then
                                 'CAPTURE SOUTH EAST
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2888,7 +2888,7 @@ Friend NotInheritable Class BOARD
                                 lTo = lSq - 8
                                 ' The quiet black promotion is kept even though it takes nothing,
                                 ' as for White.
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 4
                                     lMove.Capture = EmptySquare
@@ -2913,7 +2913,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE + PROMOTE
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 10
                                     lMove.Capture = Squares(lTo)
@@ -2938,7 +2938,7 @@ Friend NotInheritable Class BOARD
                                 End If
                             ElseIf RankPawn > 2 AndAlso RankPawn < 7 Then
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2950,7 +2950,7 @@ Friend NotInheritable Class BOARD
                         ElseIf FilePawn = 8 Then
                             If RankPawn = 7 Then
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -2960,7 +2960,7 @@ Friend NotInheritable Class BOARD
                                 End If
                             ElseIf RankPawn = 2 Then
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
 
                                 If lColor = EmptySquare Then
                                     lMove.Type = 4
@@ -2985,7 +2985,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 10
                                     lMove.Capture = Squares(lTo)
@@ -3010,7 +3010,7 @@ Friend NotInheritable Class BOARD
                                 End If
                             ElseIf RankPawn > 2 AndAlso RankPawn < 7 Then
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -3025,7 +3025,7 @@ Friend NotInheritable Class BOARD
 
                                 'CAPTURE SOUTH WEST
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -3035,7 +3035,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE SOUTH EAST
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -3047,7 +3047,7 @@ Friend NotInheritable Class BOARD
 
                                 'Move1S
                                 lTo = lSq - 8
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = EmptySquare Then
                                     lMove.Type = 4
                                     lMove.Capture = EmptySquare
@@ -3072,7 +3072,7 @@ Friend NotInheritable Class BOARD
                                 End If
                                 'CAPTURE SOUTH WEST
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 10
                                     lMove.Capture = Squares(lTo)
@@ -3096,7 +3096,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 10
                                     lMove.Capture = Squares(lTo)
@@ -3121,7 +3121,7 @@ Friend NotInheritable Class BOARD
                                 End If
                             ElseIf RankPawn > 2 AndAlso RankPawn < 7 Then
                                 lTo = lSq - 7
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
@@ -3130,7 +3130,7 @@ Friend NotInheritable Class BOARD
                                     NumMoves += 1
                                 End If
                                 lTo = lSq - 9
-                                lColor = Squares(lTo) And &HC0
+                                lColor = Squares(lTo) And CColor
                                 If lColor = CWhite Then
                                     lMove.Type = 2
                                     lMove.Capture = Squares(lTo)
