@@ -83,14 +83,14 @@ Friend NotInheritable Class BOARD
     ''' </summary>
     Friend Shared Squares(MaxBoard) As Byte
     ''' <summary>
-    ''' This is indexed directly by piece code. &amp;H86 is 134, the largest code (WPawn = 128 + 6),
-    ''' so every piece code is a valid index.
+    ''' This is indexed directly by piece code. WPawn (128 + 6) is the largest code, so every piece
+    ''' code is a valid index.
     ''' </summary>
-    Friend Shared PieceValues(&H86) As Integer
+    Friend Shared PieceValues(WPawn) As Integer
     ''' <summary>
-    ''' &amp;H1F3 is 499, so the array has 500 entries, indices 0 to 499.
+    ''' The array has 500 entries, indices 0 to 499.
     ''' </summary>
-    Friend Shared FiftyMove(&H1F3) As Integer
+    Friend Shared FiftyMove(499) As Integer
     ''' <summary>
     ''' Count of moves made from each square. PlayMove and MakeMove raise it for types 1, 2 and the
     ''' castles, and UnmakeMove lowers it. Castling is generated only while the king square and the

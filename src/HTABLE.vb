@@ -8,7 +8,7 @@ Friend NotInheritable Class HTABLE
     Private Const HashMask As Long = &HFFFFF
     Private Shared Table(CInt(HashMask)) As HashItem
     ' One random number for every square and piece code, and one for Black to move.
-    Private Shared PieceKeys(63, &H86) As Long
+    Private Shared PieceKeys(63, BOARD.WPawn) As Long
     Private Shared BlackKey As Long
 
     ''' <summary>
@@ -18,7 +18,7 @@ Friend NotInheritable Class HTABLE
     Shared Sub New()
         Dim Rnd As New Random(1234567), lBytes(7) As Byte
         For lSq As Integer = 0 To 63
-            For lPc As Integer = 0 To &H86
+            For lPc As Integer = 0 To BOARD.WPawn
                 Rnd.NextBytes(lBytes)
                 PieceKeys(lSq, lPc) = BitConverter.ToInt64(lBytes, 0)
             Next
