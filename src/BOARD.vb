@@ -3310,9 +3310,9 @@ Friend NotInheritable Class BOARD
     ' ## MAKE MOVE
     Friend Shared Sub MakeMove(ByRef tMove As ChessMove)
         ' This does the same board update as PlayMove, branch for branch, except that it takes the
-        ' move ByRef, keeps the en-passant square in it for UnmakeMove and calls MOVE.toSAN for
-        ' type 13. A change to any branch here has to be copied into PlayMove, and UnmakeMove has
-        ' to undo it, or make and unmake will drift apart.
+        ' move ByRef and keeps the en-passant square in it for UnmakeMove. A change to any branch
+        ' here has to be copied into PlayMove, and UnmakeMove has to undo it, or make and unmake
+        ' will drift apart.
         Static lFrom As Byte, lTarget As Byte, lCapture As Byte, lType As Byte
         lFrom = tMove.From : lTarget = tMove.Target : lCapture = tMove.Capture : lType = tMove.Type
         ' Ep is cleared before the branch for the same reason as in PlayMove: only a double push
@@ -3338,7 +3338,6 @@ Friend NotInheritable Class BOARD
             Squares(lFrom) = EmptySquare
             Moved(lFrom) += 1
         ElseIf lType = 13 Then
-            Dim DebugString As String = MOVE.toSAN(tMove)
             Squares(lTarget) = Squares(lFrom)
             Squares(lFrom) = EmptySquare
             Ep = lTarget - 8
@@ -3579,7 +3578,7 @@ Friend NotInheritable Class BOARD
         ' fixed index ranges of TABLE.Rook, TABLE.Bishop and TABLE.Knight from the king's square
         ' and the squares beside it, and tests a few single squares directly. It returns False at
         ' the first hit. A Type outside 5 to 8 matches no Case and returns True.
-        Dim lOk As Boolean = True, i As Integer, lSq As Byte, lPc As Byte
+        Dim i As Integer, lSq As Byte, lPc As Byte
         ' Cases 5 and 6 look for black pieces and 7 and 8 for white ones. Each Case first scans
         ' from the king's start square, then from the squares the king passes or lands on.
         Select Case [Type].Type
@@ -4147,9 +4146,8 @@ Friend NotInheritable Class BOARD
                 lPc = Squares(50) : If lPc = WPawn Then Return False 'C7 no Pawn
                 lPc = Squares(52) : If lPc = WPawn Then Return False 'E7 no Pawn
         End Select
-        ' lOk is never changed, so reaching here means no scan and no single-square test found a
-        ' listed enemy piece.
-        Return lOk
+        ' Reaching here means no scan and no single-square test found a listed enemy piece.
+        Return True
     End Function
 
     ' ## PRINTOUT BOARD
@@ -4214,15 +4212,10 @@ Friend NotInheritable Class BOARD
         ' This prints the first tNm moves, one SAN string per line. A tNm of 0 or less prints
         ' nothing. Entries from tNm upward are never read, so stale slots left by earlier calls do
         ' not show.
-        Dim i As Integer, lStr As String, CM As ChessMove
+        Dim i As Integer
         ' The loop reads indices 0 to tNm - 1, so tNm must not exceed the filled part of tMoves.
         For i = 0 To tNm - 1
-            CM.From = tMoves(i).From
-            CM.Target = tMoves(i).Target
-            CM.Type = tMoves(i).Type
-            CM.Capture = tMoves(i).Capture
-            lStr = MOVE.toSAN(CM)
-            ConsoleIO.SendCommand(lStr)
+            ConsoleIO.SendCommand(MOVE.toSAN(tMoves(i)))
         Next
     End Sub
 End Class
