@@ -185,14 +185,14 @@ Friend NotInheritable Class ENGINE
     ''' </summary>
     Private Shared Function AllocTime() As Double
         Dim Atime As Double
-        Dim a As Integer = 30, myInc As Double = Inc
+        Dim MovesLeft As Integer = 30, myInc As Double = Inc
 
         If MovesToGo = 0 Then
 
             If Time > 60 Then
 
-                If Time < 900 Then a = 40
-                Atime = Time / a
+                If Time < 900 Then MovesLeft = 40
+                Atime = Time / MovesLeft
 
                 ' Integer division halves the increment for long thinks, e.g. 7 becomes 3.
                 If Atime > 30 And myInc > 5 Then myInc = CLng(myInc) \ 2
@@ -979,14 +979,14 @@ Friend NotInheritable Class ENGINE
     Friend Shared Sub Perft()
         Dim CTt, CTs As Double, Tmoves As Integer = 0
         Dim Moves(79) As ChessMove
-        Dim Temp As Integer
+        Dim NumMoves As Integer
         ConsoleIO.SendCommand("Generate 80.000.000 Moves...")
 
         GAME.WhiteToMove = True
         CTs = Date.Now.TimeOfDay.TotalMilliseconds
         Do
-            Call BOARD.GenerateMoves(Moves, Temp)
-            Tmoves += Temp
+            Call BOARD.GenerateMoves(Moves, NumMoves)
+            Tmoves += NumMoves
         Loop Until Tmoves > 80000000
         CTt = Date.Now.TimeOfDay.TotalMilliseconds
 
