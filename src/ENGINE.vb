@@ -991,7 +991,7 @@ Friend NotInheritable Class ENGINE
         CTt = Date.Now.TimeOfDay.TotalMilliseconds
 
         ConsoleIO.SendCommand(Tmoves & " Moves In " & (CTt - CTs) / 1000 & " Second")
-        ConsoleIO.SendCommand(CLng(CStr(Tmoves / ((CTt - CTs) / 1000))) & " Moves In 1 Sec.")
+        ConsoleIO.SendCommand(CLng(Tmoves / ((CTt - CTs) / 1000)) & " Moves In 1 Sec.")
 
     End Sub
 
@@ -1020,7 +1020,7 @@ Friend NotInheritable Class ENGINE
         Loop Until Tmoves > 80000000
         CTt = Date.Now.TimeOfDay.TotalMilliseconds
         ConsoleIO.SendCommand(Tmoves & " Moves In " & (CTt - CTs) / 1000 & " Second")
-        ConsoleIO.SendCommand(CLng(CStr(Tmoves / ((CTt - CTs) / 1000))) & " Moves In 1 Sec.")
+        ConsoleIO.SendCommand(CLng(Tmoves / ((CTt - CTs) / 1000)) & " Moves In 1 Sec.")
     End Sub
 
 End Class
