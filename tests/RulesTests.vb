@@ -1,6 +1,6 @@
 ''' <summary>
-''' Rules that the jobs rest on: the generator and the keys in-process, through the engine's own
-''' shared classes, and the search through the running engine.
+''' Rules that the commands rest on: the generator and the keys in-process, through the engine's
+''' own shared classes, and the search through the running engine.
 ''' </summary>
 Public Class RulesTests
     Shared Sub New()

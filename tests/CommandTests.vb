@@ -1,7 +1,7 @@
 ''' <summary>
-''' One test a job, each through the running engine as xboard drives it.
+''' The engine's commands, each tested through the running engine as xboard drives it.
 ''' </summary>
-Public Class JobTests
+Public Class CommandTests
     Private Const MovePattern As String = "^move [a-h][1-8][a-h][1-8][qrbn]?$"
     Private Const StartRank8 As String = "8| bR bN bB bQ bK bB bN bR |"
     Private Const StartRank2 As String = "2| wP wP wP wP wP wP wP wP |"
