@@ -3145,7 +3145,7 @@ Friend NotInheritable Class BOARD
         End If
     End Sub
 
-    ' ## PLAYMOVE IGNORES TRAPPED KINGS: USED BY ENGINE FOR MOVE GENERATION
+    ' ## PLAYMOVE IGNORES TRAPPED KINGS: PLAYS THE GAME'S MOVES FOR ENGINE AND STARTSUB
     Friend Shared Sub PlayMove(ByVal tMove As ChessMove)
         ' Static only avoids re-declaring these. Every call overwrites all four before use, so
         ' nothing carries over from one call to the next. PlayMove keeps no record of what it
