@@ -3573,7 +3573,7 @@ Friend NotInheritable Class BOARD
     End Sub
 
     ' ## CHECKS IF BOARD CONTAINS LEGAL CASTLING MOVE; USED FOR MOVE GENERATION
-    Friend Shared Function CheckCastle(ByVal [Type] As ChessMove) As Boolean
+    Friend Shared Function CheckCastle(ByVal tMove As ChessMove) As Boolean
         ' This looks for enemy pieces that reach E1 or the squares the king crosses. It reads
         ' fixed index ranges of TABLE.Rook, TABLE.Bishop and TABLE.Knight from the king's square
         ' and the squares beside it, and tests a few single squares directly. It returns False at
@@ -3581,7 +3581,7 @@ Friend NotInheritable Class BOARD
         Dim i As Integer, lSq As Byte, lPc As Byte
         ' Cases 5 and 6 look for black pieces and 7 and 8 for white ones. Each Case first scans
         ' from the king's start square, then from the squares the king passes or lands on.
-        Select Case [Type].Type
+        Select Case tMove.Type
             Case 5
                 ' White King Side Castle
                 'E1

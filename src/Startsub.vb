@@ -178,7 +178,7 @@ Module STARTSUB
                 Case s = "draw"
                     ' offers and accept not implemented  
                     ' just simple reaction  
-                    If [BestScore] < -30 Then
+                    If BestScore < -30 Then
                         SendCommand("offer draw")
                         TimeExit = True
                     End If
