@@ -3594,7 +3594,7 @@ Friend NotInheritable Class BOARD
                         ' scan go on.
                         If lPc <> BRook And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BRook Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3605,7 +3605,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BRook And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BRook Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3616,7 +3616,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BBishop Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3627,7 +3627,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BBishop Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3638,7 +3638,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BRook And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BRook Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3663,7 +3663,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BRook And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BRook Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3674,7 +3674,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BRook And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BRook Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3685,7 +3685,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BBishop Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3696,7 +3696,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BBishop Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3729,7 +3729,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BRook And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BRook Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3740,7 +3740,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BRook And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BRook Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3751,7 +3751,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BBishop Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3762,7 +3762,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BBishop Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3773,7 +3773,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BRook And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BRook Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3793,7 +3793,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BRook And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BRook Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3804,7 +3804,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BRook And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BRook Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3815,7 +3815,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BBishop Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3826,7 +3826,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BBishop Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3837,7 +3837,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BBishop Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3848,7 +3848,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> BBishop And lPc <> BQueen Then
                             Exit For
-                        ElseIf lPc = BBishop Or lPc = BQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3877,7 +3877,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WRook And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WRook Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3888,7 +3888,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WRook And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WRook Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3899,7 +3899,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WBishop Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3910,7 +3910,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WBishop Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3921,7 +3921,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WRook And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WRook Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3943,7 +3943,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WRook And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WRook Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3954,7 +3954,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WRook And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WRook Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3965,7 +3965,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WBishop Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -3976,7 +3976,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WBishop Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4007,7 +4007,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WRook And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WRook Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4018,7 +4018,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WRook And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WRook Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4029,7 +4029,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WBishop Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4040,7 +4040,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WBishop Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4051,7 +4051,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WRook And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WRook Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4071,7 +4071,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WRook And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WRook Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4082,7 +4082,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WRook And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WRook Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4093,7 +4093,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WBishop Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4104,7 +4104,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WBishop Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4115,7 +4115,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WBishop Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
@@ -4126,7 +4126,7 @@ Friend NotInheritable Class BOARD
                     If Not lPc = EmptySquare Then
                         If lPc <> WBishop And lPc <> WQueen Then
                             Exit For
-                        ElseIf lPc = WBishop Or lPc = WQueen Then
+                        Else
                             Return False
                         End If
                     End If
