@@ -717,7 +717,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Rook(BOARD.WkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.BRook Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
@@ -726,7 +726,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Rook(BOARD.WkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.BRook Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
@@ -735,7 +735,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Rook(BOARD.WkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.BRook Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
@@ -744,7 +744,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Rook(BOARD.WkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.BRook Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
@@ -755,7 +755,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Bishop(BOARD.WkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.BBishop Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
@@ -764,7 +764,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Bishop(BOARD.WkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.BBishop Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
@@ -773,7 +773,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Bishop(BOARD.WkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.BBishop Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
@@ -782,7 +782,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Bishop(BOARD.WkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.BBishop Or Pie = BOARD.BQueen Then Return True Else Exit For
                 End If
@@ -822,7 +822,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Rook(BOARD.BkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.WRook Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
@@ -831,7 +831,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Rook(BOARD.BkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.WRook Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
@@ -840,7 +840,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Rook(BOARD.BkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.WRook Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
@@ -849,7 +849,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Rook(BOARD.BkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.WRook Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
@@ -860,7 +860,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Bishop(BOARD.BkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.WBishop Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
@@ -869,7 +869,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Bishop(BOARD.BkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.WBishop Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
@@ -878,7 +878,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Bishop(BOARD.BkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.WBishop Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
@@ -887,7 +887,7 @@ Friend NotInheritable Class ENGINE
                 Targ = TABLE.Bishop(BOARD.BkingLoc, I)
                 If Targ = TABLE.EndTable Then Exit For
                 Pie = BOARD.Squares(Targ)
-                If Pie = 0 Then
+                If Pie = BOARD.EmptySquare Then
                 Else
                     If Pie = BOARD.WBishop Or Pie = BOARD.WQueen Then Return True Else Exit For
                 End If
